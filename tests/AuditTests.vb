@@ -87,7 +87,7 @@ audit Other Logon/Logoff Events: Success and Failure
                           "Minimum Local Password Length", "Maximum Local Password Age", "Complex Local Passwords",
                           "Restrict Administrator Tools - MMC", "Disable Terminal Server Services", "Firewall Enabled",
                           "Log All Logon and Logoff Events"}, host.Rows(AuditHost.Green))
-            Assert.Contains("Security Monitoring &amp; Logging", host.Report.Replace("&", "&amp;"))
+            Assert.Contains("Security Monitoring & Logging", host.Report)
             Assert.Matches("</table>\r\n</body>\r\n<policydata hidden>\r\nACID:4711\r\n2:True\r\n4:True\r\n5:True\r\n(.+\r\n)+44:True\r\n51:True\r\n52:False\r\n54:True\r\n</policydata>\r\n</html>\s*$", host.Report)
         End Using
     End Sub
