@@ -115,9 +115,9 @@ Module Module1
             Next
 
             Dim myAppData As String = Nothing
-            ' In remote mode myAppData stays Nothing, so the AppData rule below becomes the bare
-            ' pattern "\*.exe" rather than a full per-user path.
-            If Not RunningAsSystemAccount Then myAppData = Environment.ExpandEnvironmentVariables("%appdata%")
+            ' In remote mode this is the system account's own AppData, which is also what a
+            ' rule written as "%AppData%\*.exe" reads back as there.
+            myAppData = Environment.ExpandEnvironmentVariables("%appdata%")
 
             'Build reg fixes
             MSAccountsCheck.Name = "Block Microsoft Accounts"
@@ -190,7 +190,8 @@ Module Module1
             LogonMessageCheck.Name = "Enable Logon Message"
             LogonMessageCheck.PolicyReg = "SOFTWARE\Microsoft\Windows\CurrentVersion\Policies\System"
             LogonMessageCheck.PolicyRegTarget = "legalnoticecaption"
-            LogonMessageCheck.EnabledValue = -1
+            ' Nothing: any caption text counts.
+            LogonMessageCheck.EnabledValue = Nothing
 
             SmartScreenCheck.Name = "Enable SmartScreen"
             SmartScreenCheck.PolicyReg = "SOFTWARE\Microsoft\Windows\CurrentVersion\Explorer"
@@ -210,7 +211,7 @@ Module Module1
             AppDataExeCheck.Name = "Disable Exe from running in %AppData%"
             AppDataExeCheck.PolicyReg = "SOFTWARE\Policies\Microsoft\Windows\safer\CodeIdentifiers\0\Paths"
             AppDataExeCheck.PolicyRegTarget = "ItemData"
-            ' Locally this is the expanded roaming AppData path plus "\*.exe", e.g.
+            ' This is the expanded roaming AppData path plus "\*.exe", e.g.
             ' "C:\Users\name\AppData\Roaming\*.exe". A safer path rule must hold this exact text
             ' to count.
             AppDataExeCheck.EnabledValue = myAppData & "\*.exe"
@@ -609,6 +610,7 @@ Module Module1
 
             LogMessage(strBody)
         Catch ex As System.Exception
+            Throw
         End Try
     End Sub
 
@@ -725,8 +727,9 @@ Module Module1
                 Next
             Else 'normal scan
                 ' Values are compared as text and must equal EnabledValue exactly. For example, a
-                ' DWORD of 255 reads back as "255".
-                If lookupLocalRegistryFromPath(oPolicy.PolicyReg, oPolicy.PolicyRegTarget, oPolicy.PolicyUserReg, oPolicy.LsaRun) = oPolicy.EnabledValue Then bolIsPolicyArmed = True
+                ' DWORD of 255 reads back as "255". With no EnabledValue any non-empty value counts.
+                Dim strFoundValue As String = lookupLocalRegistryFromPath(oPolicy.PolicyReg, oPolicy.PolicyRegTarget, oPolicy.PolicyUserReg, oPolicy.LsaRun)
+                If If(oPolicy.EnabledValue Is Nothing, strFoundValue <> "", strFoundValue = oPolicy.EnabledValue) Then bolIsPolicyArmed = True
             End If
 
         Catch ex As Exception
@@ -796,20 +799,22 @@ Module Module1
                 ' With LsaRun the path already starts with the sample SID and is read from
                 ' HKEY_USERS. A missing key or value returns Nothing, which fails the comparison
                 ' in IsPolicyArmed.
-                If My.Computer.Registry.Users.OpenSubKey(strRegistryPath) Is Nothing Then Return Nothing
                 oRegKey = My.Computer.Registry.Users.OpenSubKey(strRegistryPath)
+                If oRegKey Is Nothing Then Return Nothing
                 Return CType(oRegKey.GetValue(strRegistryTarget), String)
             End If
             If UserKeys Then
-                If My.Computer.Registry.CurrentUser.OpenSubKey(strRegistryPath) Is Nothing Then Return Nothing
                 oRegKey = My.Computer.Registry.CurrentUser.OpenSubKey(strRegistryPath)
+                If oRegKey Is Nothing Then Return Nothing
             Else
-                If My.Computer.Registry.LocalMachine.OpenSubKey(strRegistryPath) Is Nothing Then Return Nothing
                 oRegKey = My.Computer.Registry.LocalMachine.OpenSubKey(strRegistryPath)
+                If oRegKey Is Nothing Then Return Nothing
             End If
             strRegistryTargetValue = CType(oRegKey.GetValue(strRegistryTarget), String)
         Catch ex As Exception
             Return Nothing
+        Finally
+            If oRegKey IsNot Nothing Then oRegKey.Close()
         End Try
         Return strRegistryTargetValue
     End Function
@@ -891,6 +896,8 @@ Module Module1
             sw.Close()
             sw = Nothing
         Catch ex As Exception
+            ' Passed on, so that Main neither opens nor announces a report that was not written.
+            Throw
 
         Finally
             Try
@@ -1118,8 +1125,8 @@ Module Module1
             Dim BaseRegValue As String = Nothing
 
             'Look up UAC settings'
-            If Registry.LocalMachine.OpenSubKey(RegPath) Is Nothing Then Return Nothing
             Dim RegSubKey As RegistryKey = Registry.LocalMachine.OpenSubKey(RegPath)
+            If RegSubKey Is Nothing Then Return Nothing
             If RegSubKey IsNot Nothing Then
                 conbjectvalue = CStr(RegSubKey.GetValue(conbject, Nothing))
                 SecNotifyValue = CStr(RegSubKey.GetValue(SecNotify, Nothing))

@@ -42,6 +42,7 @@ audit Other Logon/Logoff Events: Success and Failure
         Using host As New AuditHost(Workstation)
             host.SetValue("CurrentUser", PoliciesSystem, "DisableRegistryTools", 1)
             host.SetValue("LocalMachine", "SYSTEM\CurrentControlSet\Control\Lsa", "NoLMHash", 1)
+            host.SetValue("LocalMachine", PoliciesSystem, "legalnoticecaption", "Authorised use only")
             host.SetValue("LocalMachine", SaferPaths & "\{a}", "ItemData", "notepad.exe")
             host.SetValue("LocalMachine", SaferPaths & "\{b}", "ItemData", "powershell.exe")
             host.SetValue("LocalMachine", SaferPaths & "\{c}", "ItemData", host.AppData & "\*.exe")
@@ -53,8 +54,9 @@ audit Other Logon/Logoff Events: Success and Failure
 
             Assert.Equal({"Local Administrator Account Renamed", "Local Administrator Account Disabled", "Local Guest Account Disabled",
                           "Minimum Local Password Length", "Maximum Local Password Age", "Restrict Administrator Tools - Regedit",
-                          "Restrict Administrator Tools - PowerShell", "UAC Settings", "Disable Exe from running in %AppData%",
-                          "Disable Terminal Server Services", "Firewall Enabled", "Disable Local LM Hash Storage", "Disable NetBios"}, host.Rows(AuditHost.Green))
+                          "Restrict Administrator Tools - PowerShell", "UAC Settings", "Enable Logon Message",
+                          "Disable Exe from running in %AppData%", "Disable Terminal Server Services", "Firewall Enabled",
+                          "Disable Local LM Hash Storage", "Disable NetBios"}, host.Rows(AuditHost.Green))
             Assert.Contains("Cloud providers blocked", host.Rows(AuditHost.Yellow))
             Assert.Empty(host.Rows(AuditHost.LightGreen))
             Assert.DoesNotContain("policydata", host.Report)
@@ -62,6 +64,7 @@ audit Other Logon/Logoff Events: Success and Failure
 
             host.State = Workstation.Replace("length: 8", "length: 7").Replace("age: 30", "age: 31").Replace("STOPPED", "RUNNING").Replace("4: on", "4: off")
             host.SetValue("LocalMachine", NetBtInterfaces & "\Tcpip_{b}", "NetbiosOptions", 1)
+            host.SetValue("LocalMachine", PoliciesSystem, "legalnoticecaption", "")
             SetUac(host, 2)
 
             host.Run()
@@ -80,12 +83,14 @@ audit Other Logon/Logoff Events: Success and Failure
             host.SetValue("CurrentUser", PoliciesSystem, "DisableRegistryTools", 1)
             host.SetValue("LocalMachine", SamAccount, "F", SamF(80, &H11))
             host.SetValue("LocalMachine", "SOFTWARE\LabTech\Service", "ID", "4711")
+            host.SetValue("LocalMachine", SaferPaths & "\{a}", "ItemData", host.AppData & "\*.exe")
 
             Assert.Equal("MelnoVia complete." & vbLf, host.Run("remote"))
 
             Assert.Equal({"Local Administrator Account Renamed", "Local Administrator Account Disabled", "Local Guest Account Disabled",
                           "Minimum Local Password Length", "Maximum Local Password Age", "Complex Local Passwords",
-                          "Restrict Administrator Tools - MMC", "Disable Terminal Server Services", "Firewall Enabled",
+                          "Restrict Administrator Tools - MMC", "Disable Exe from running in %AppData%",
+                          "Disable Terminal Server Services", "Firewall Enabled",
                           "Log All Logon and Logoff Events"}, host.Rows(AuditHost.Green))
             Assert.Contains("Security Monitoring & Logging", host.Report)
             Assert.Matches("</table>\r\n</body>\r\n<policydata hidden>\r\nACID:4711\r\n2:True\r\n4:True\r\n5:True\r\n(.+\r\n)+44:True\r\n51:True\r\n52:False\r\n54:True\r\n</policydata>\r\n</html>\s*$", host.Report)
