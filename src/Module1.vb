@@ -17,7 +17,7 @@ Module Module1
     Dim IsDC As Boolean = False
 
     Dim AdminAccountIsRenamed As Boolean = False
-    Dim AdminAcccountisDisabled As Boolean = False
+    Dim AdminAccountIsDisabled As Boolean = False
     Dim GuestAccountIsDisabled As Boolean = False
     Dim MicrosoftAccountsAreLocked As Boolean = False
     Dim LocalMaxPassAge As Boolean = False
@@ -52,7 +52,7 @@ Module Module1
     ''' Nullable: True when every site in the group is blocked, False when none are, Nothing for a
     ''' mix.
     ''' </summary>
-    Dim CloudProvdersAreBlocked As Boolean? = Nothing
+    Dim CloudProvidersAreBlocked As Boolean? = Nothing
 
     Dim WebMailProvidersAreBlocked As Boolean? = Nothing
     Dim SocialMediaProvidersAreBlocked As Boolean? = Nothing
@@ -351,11 +351,11 @@ Module Module1
             ' loopback leaves it Nothing, which the data dump writes as an empty value after
             ' "23:".
             If Not CloudProviderBlocks.Contains(False) Then
-                CloudProvdersAreBlocked = True
+                CloudProvidersAreBlocked = True
             End If
 
             If Not CloudProviderBlocks.Contains(True) Then
-                CloudProvdersAreBlocked = False
+                CloudProvidersAreBlocked = False
             End If
 
             Dim strGmail As String = "mail.google.com"
@@ -407,7 +407,7 @@ Module Module1
             Dim strPinterest As String = "www.pinterest.com"
             Dim strGooglePlus As String = "plus.google.com"
             Dim strTumblr As String = "www.tumblr.com"
-            Dim strIntargram As String = "www.instagram.com"
+            Dim strInstagram As String = "www.instagram.com"
             Dim strReddit As String = "www.reddit.com"
             Dim strVKontakte As String = "vk.com"
             Dim strFlickr As String = "www.flickr.com"
@@ -428,7 +428,7 @@ Module Module1
             SocialMediaBlocks.Add(IsSiteBlocked(strPinterest))
             SocialMediaBlocks.Add(IsSiteBlocked(strGooglePlus))
             SocialMediaBlocks.Add(IsSiteBlocked(strTumblr))
-            SocialMediaBlocks.Add(IsSiteBlocked(strIntargram))
+            SocialMediaBlocks.Add(IsSiteBlocked(strInstagram))
             SocialMediaBlocks.Add(IsSiteBlocked(strReddit))
             SocialMediaBlocks.Add(IsSiteBlocked(strVKontakte))
             SocialMediaBlocks.Add(IsSiteBlocked(strFlickr))
@@ -461,7 +461,7 @@ Module Module1
             ' When no -500 account is found, the "-9999" marker comes back. It reads as renamed
             ' here, and UserIsEnabled treats it as enabled, so the disabled row reports False.
             If AdminName.ToLower <> "administrator" Then AdminAccountIsRenamed = True
-            AdminAcccountisDisabled = Not UserIsEnabled(AdminName)
+            AdminAccountIsDisabled = Not UserIsEnabled(AdminName)
 
             ' Must run before WriteFindings, because IsDC is only ever set during this guest
             ' lookup.
@@ -544,7 +544,7 @@ Module Module1
             ' The Administrator rows are left out on a domain controller, so IsDC must already be
             ' settled here.
             If Not IsDC Then strBody &= fWriteReportLine("1", "Local Administrator Account Renamed", AdminAccountIsRenamed)
-            If Not IsDC Then strBody &= fWriteReportLine("1", "Local Administrator Account Disabled", AdminAcccountisDisabled)
+            If Not IsDC Then strBody &= fWriteReportLine("1", "Local Administrator Account Disabled", AdminAccountIsDisabled)
             strBody &= fWriteReportLine("1", "Local Guest Account Disabled", GuestAccountIsDisabled)
             strBody &= fWriteReportLine("1", MSAccountsCheck.Name, MicrosoftAccountsAreLocked)
 
@@ -578,7 +578,7 @@ Module Module1
             strBody &= fWriteReportLine("0", "Data I/O Security", True)
             strBody &= fWriteReportLine("1", OpticalRestrictionCheck.Name, OpticalDevicesAreRestricted)
             strBody &= fWriteReportLine("1", UsbRestrictionCheck.Name, UsbDevicesAreRestricted)
-            strBody &= fWriteReportLine("1", "Cloud providers blocked", CloudProvdersAreBlocked)
+            strBody &= fWriteReportLine("1", "Cloud providers blocked", CloudProvidersAreBlocked)
 
             strBody &= fWriteReportLine("0", "Application Security", True)
             strBody &= fWriteReportLine("1", "Webmail providers blocked", WebMailProvidersAreBlocked)
@@ -624,7 +624,7 @@ Module Module1
             strDump = "</table>" & vbNewLine & "</body>" & vbNewLine & "<policydata hidden>" & vbNewLine
             strDump += "ACID:" & MyComputerId & vbNewLine 'use MyComputerId for new Agent ID
             If Not IsDC Then strDump += "2:" & AdminAccountIsRenamed.ToString & vbNewLine
-            If Not IsDC Then strDump += "4:" & AdminAcccountisDisabled.ToString & vbNewLine
+            If Not IsDC Then strDump += "4:" & AdminAccountIsDisabled.ToString & vbNewLine
             strDump += "5:" & LocalMinPassLength.ToString & vbNewLine
             strDump += "6:" & LocalMaxPassAge.ToString & vbNewLine
             strDump += "7:" & ScreenSaverIsEnabled.ToString & vbNewLine
@@ -647,7 +647,7 @@ Module Module1
             strDump += "18:" & AppDataExeProhibited.ToString & vbNewLine
             strDump += "19:" & OpticalDevicesAreRestricted.ToString & vbNewLine
             strDump += "21:" & UsbDevicesAreRestricted.ToString & vbNewLine
-            strDump += "23:" & CloudProvdersAreBlocked.ToString & vbNewLine
+            strDump += "23:" & CloudProvidersAreBlocked.ToString & vbNewLine
             strDump += "27:" & LocalPasswordComplex.ToString & vbNewLine
             strDump += "28:" & WebMailProvidersAreBlocked.ToString & vbNewLine
             strDump += "29:" & SocialMediaProvidersAreBlocked.ToString & vbNewLine
