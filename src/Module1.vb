@@ -924,13 +924,13 @@ Module Module1
     End Function
 
     Private Function getGuestName() As String
-        Dim AdminName As String = "-9999"
+        Dim GuestName As String = "-9999"
         Try
             Dim query As String = "SELECT * FROM Win32_UserAccount where Domain = '" & Environment.MachineName.Replace("\", "\\").Replace("'", "\'") & "'"
             Dim Collection As New ManagementObjectSearcher(query)
             For Each CollectionItem In Collection.Get
                 If Left(CollectionItem("SID"), 6) = "S-1-5-" And Right(CollectionItem("SID"), 4) = "-501" Then
-                    AdminName = CollectionItem("Name")
+                    GuestName = CollectionItem("Name")
                 End If
             Next
             Collection.Dispose()
@@ -938,18 +938,18 @@ Module Module1
             ' The local-domain query finds no -501 account on a domain controller, so on server
             ' systems the search is repeated without the domain filter. This fallback is the only
             ' place isServerOSLookup runs, and therefore the only place IsDC can become True.
-            If AdminName = "-9999" And isServerOSLookup() Then
+            If GuestName = "-9999" And isServerOSLookup() Then
                 Dim Checkcollection As New ManagementObjectSearcher("SELECT * FROM Win32_UserAccount")
                 For Each CollectionItem In Checkcollection.Get
                     If Left(CollectionItem("SID"), 6) = "S-1-5-" And Right(CollectionItem("SID"), 4) = "-501" Then
-                        AdminName = CollectionItem("Name")
+                        GuestName = CollectionItem("Name")
                     End If
                 Next
                 Checkcollection.Dispose()
             End If
         Catch ex As Exception
         End Try
-        Return AdminName
+        Return GuestName
     End Function
 
     Private Function UserIsEnabled(strUserName As String) As Boolean
@@ -981,13 +981,13 @@ Module Module1
     End Function
 
     Private Function isServerOSLookup() As Boolean
-        Dim tempos As Boolean = True
+        Dim bIsServerOS As Boolean = True
         Try
             Using Searcher As New ManagementObjectSearcher("SELECT * FROM Win32_OperatingSystem")
                 For Each queryObj As Management.ManagementObject In Searcher.Get()
                     Select Case CUInt(queryObj.GetPropertyValue("ProductType"))
                         Case 1
-                            tempos = False
+                            bIsServerOS = False
                         Case 2
                             ' Side effect: ProductType 2 marks a domain controller and sets IsDC,
                             ' which hides the Administrator rows in the report and the data dump.
@@ -999,7 +999,7 @@ Module Module1
             End Using
         Catch ex As Exception
         End Try
-        Return tempos
+        Return bIsServerOS
     End Function
 
     Private Function ExecuteDOSCommand(strCommand As String, Optional ByVal inGerman As Boolean = False) As String
@@ -1039,21 +1039,21 @@ Module Module1
 
             Dim IndexLength As Integer = strIndex.Length
 
-            Dim strAllLines As String = Nothing
+            Dim strCurrentLine As String = Nothing
 
             ' A Nothing input makes StringReader throw, so the function returns Nothing.
             Using myReader As New StringReader(strText)
 
-                strAllLines = myReader.ReadLine
-                Do Until strAllLines Is Nothing
+                strCurrentLine = myReader.ReadLine
+                Do Until strCurrentLine Is Nothing
                     ' The first matching line wins, and lines containing "Non Sensitive Privilege
                     ' Use" are never returned. Every occurrence of the label is removed from the
                     ' returned line.
-                    If strAllLines.Contains(strIndex) AndAlso Not strAllLines.Contains("Non Sensitive Privilege Use") Then
-                        strLine = strAllLines
+                    If strCurrentLine.Contains(strIndex) AndAlso Not strCurrentLine.Contains("Non Sensitive Privilege Use") Then
+                        strLine = strCurrentLine
                         Exit Do
                     End If
-                    strAllLines = myReader.ReadLine
+                    strCurrentLine = myReader.ReadLine
                 Loop
 
             End Using
@@ -1116,11 +1116,11 @@ Module Module1
         Dim strBuildCheck As String = Nothing
         Try
             Dim RegPath As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\Policies\System"
-            Dim conbject As String = "ConsentPromptBehaviorAdmin"
+            Dim ConsentPrompt As String = "ConsentPromptBehaviorAdmin"
             Dim SecNotify As String = "PromptOnSecureDesktop"
             Dim BaseReg As String = "EnableLUA"
 
-            Dim conbjectvalue As String = Nothing
+            Dim ConsentPromptValue As String = Nothing
             Dim SecNotifyValue As String = Nothing
             Dim BaseRegValue As String = Nothing
 
@@ -1128,13 +1128,13 @@ Module Module1
             Dim RegSubKey As RegistryKey = Registry.LocalMachine.OpenSubKey(RegPath)
             If RegSubKey Is Nothing Then Return Nothing
             If RegSubKey IsNot Nothing Then
-                conbjectvalue = CStr(RegSubKey.GetValue(conbject, Nothing))
+                ConsentPromptValue = CStr(RegSubKey.GetValue(ConsentPrompt, Nothing))
                 SecNotifyValue = CStr(RegSubKey.GetValue(SecNotify, Nothing))
                 BaseRegValue = CStr(RegSubKey.GetValue(BaseReg, Nothing))
                 RegSubKey.Close()
                 RegSubKey.Dispose()
             End If
-            strBuildCheck = conbjectvalue & SecNotifyValue & BaseRegValue
+            strBuildCheck = ConsentPromptValue & SecNotifyValue & BaseRegValue
         Catch ex As Exception
             Return Nothing
         End Try

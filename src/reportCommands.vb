@@ -24,15 +24,15 @@ Public Class reportCommands
             col1Text = "&emsp;&emsp;" & col1Text
         End If
 
-        Dim cachedLine As String = Nothing
+        Dim reportLine As String = Nothing
         If col1Type = 0 Then
-            cachedLine = "       <TR>" & vbCrLf & "  <TD bgcolor=#000000 width=500 class=" & cssClass.ToString & " height=10>&emsp;" & col1Text.ToString & "</TD>" & vbCrLf & "</TR>" & vbCrLf
+            reportLine = "       <TR>" & vbCrLf & "  <TD bgcolor=#000000 width=500 class=" & cssClass.ToString & " height=10>&emsp;" & col1Text.ToString & "</TD>" & vbCrLf & "</TR>" & vbCrLf
         ElseIf col1Type = 1 Then
-            cachedLine = "<TR>" & vbCrLf & "    <TD>" & vbCrLf & "        <table BORDER=0 CELLSPACING=0 CELLPADDING=0>" & vbCrLf & "            <td bgcolor=" & armedColor & " width=500 class=" & cssClass.ToString & ">" & col1Text.ToString & "</td>" & vbCrLf & "        </table>" & vbCrLf & "    </TD>" & vbCrLf & "</TR>" & vbCrLf
-            Return cachedLine
+            reportLine = "<TR>" & vbCrLf & "    <TD>" & vbCrLf & "        <table BORDER=0 CELLSPACING=0 CELLPADDING=0>" & vbCrLf & "            <td bgcolor=" & armedColor & " width=500 class=" & cssClass.ToString & ">" & col1Text.ToString & "</td>" & vbCrLf & "        </table>" & vbCrLf & "    </TD>" & vbCrLf & "</TR>" & vbCrLf
+            Return reportLine
         End If
 
-        Return cachedLine
+        Return reportLine
     End Function
     Public Shared Function fWriteHeading(ByVal sHeading)
         Return "       <tr>" & vbCrLf & "           <td colspan=2 bgcolor=#ffffff width=500 class=head>" & sHeading.ToString & "</td>" & vbCrLf & "       </tr>" & vbCrLf
