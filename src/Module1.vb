@@ -114,10 +114,9 @@ Module Module1
                 End If
             Next
 
-            Dim myAppData As String = Nothing
             ' In remote mode this is the system account's own AppData, which is also what a
             ' rule written as "%AppData%\*.exe" reads back as there.
-            myAppData = Environment.ExpandEnvironmentVariables("%appdata%")
+            Dim myAppData As String = Environment.ExpandEnvironmentVariables("%appdata%")
 
             'Build reg fixes
             MSAccountsCheck.Name = "Block Microsoft Accounts"
@@ -519,8 +518,7 @@ Module Module1
     Private Sub WriteFindings()
         Try
             'Start an html page results presentation
-            Dim strBody As String = ""
-            strBody = "<HTML>" & vbNewLine & _
+            Dim strBody As String = "<HTML>" & vbNewLine & _
             "<TITLE>BriteRen Location Report</TITLE>" & vbNewLine & _
             "<HEAD>" & vbNewLine & _
             "<BODY>" & vbNewLine & _
@@ -740,7 +738,6 @@ Module Module1
     End Function
 
     Private Function GetSampleUserSid() As String
-        Dim UserSid As String = Nothing
         Try
             Dim myAllKeyStrings = Registry.Users.GetSubKeyNames
             For Each myKeyString In myAllKeyStrings
@@ -751,7 +748,7 @@ Module Module1
                 If myKeyString IsNot Nothing AndAlso (myKeyString.Length > 10 And Not myKeyString.Substring(myKeyString.Length - 8).ToLower = "_classes") Then
                     If Not (Left(myKeyString, 6) = "S-1-5-" And Right(myKeyString, 4) = "-500") Then
                         If Not Right(myKeyString, 4) = "-501" Then
-                            Return myKeyString.ToString
+                            Return myKeyString
                         End If
                     End If
                 End If
@@ -759,7 +756,7 @@ Module Module1
         Catch ex As Exception
             Return Nothing
         End Try
-        Return UserSid
+        Return Nothing
     End Function
 
     Private Function CheckComplexRegReturn(oPolicy As TWPolicy) As Boolean
@@ -828,7 +825,7 @@ Module Module1
             If LsaRun Then
                 If My.Computer.Registry.Users.OpenSubKey(strRegistryPath) Is Nothing Then Return Nothing
                 For Each oSubKey In My.Computer.Registry.CurrentUser.OpenSubKey(strRegistryPath).GetSubKeyNames
-                    Dim RegSubKey As RegistryKey = Registry.Users.OpenSubKey(strRegistryPath & "\" & oSubKey.ToString, False)
+                    Dim RegSubKey As RegistryKey = Registry.Users.OpenSubKey(strRegistryPath & "\" & oSubKey, False)
                     stringlistvalues.Add(CType(RegSubKey.GetValue(strRegistryTarget), String))
                     RegSubKey.Close()
                     RegSubKey.Dispose()
@@ -839,7 +836,7 @@ Module Module1
             If UserKeys Then
                 If My.Computer.Registry.CurrentUser.OpenSubKey(strRegistryPath) Is Nothing Then Return Nothing
                 For Each oSubKey In My.Computer.Registry.CurrentUser.OpenSubKey(strRegistryPath).GetSubKeyNames
-                    Dim RegSubKey As RegistryKey = Registry.CurrentUser.OpenSubKey(strRegistryPath & "\" & oSubKey.ToString, False)
+                    Dim RegSubKey As RegistryKey = Registry.CurrentUser.OpenSubKey(strRegistryPath & "\" & oSubKey, False)
                     stringlistvalues.Add(CType(RegSubKey.GetValue(strRegistryTarget), String))
                     RegSubKey.Close()
                     RegSubKey.Dispose()
@@ -847,7 +844,7 @@ Module Module1
             Else
                 If My.Computer.Registry.LocalMachine.OpenSubKey(strRegistryPath) Is Nothing Then Return Nothing
                 For Each osubkey In My.Computer.Registry.LocalMachine.OpenSubKey(strRegistryPath).GetSubKeyNames
-                    Dim RegSubKey As RegistryKey = Registry.LocalMachine.OpenSubKey(strRegistryPath & "\" & osubkey.ToString, False)
+                    Dim RegSubKey As RegistryKey = Registry.LocalMachine.OpenSubKey(strRegistryPath & "\" & osubkey, False)
                     stringlistvalues.Add(CType(RegSubKey.GetValue(strRegistryTarget), String))
                     RegSubKey.Close()
                     RegSubKey.Dispose()
@@ -965,7 +962,7 @@ Module Module1
             ' True.
             For Each oChild As DirectoryServices.DirectoryEntry In oEntry.Children
                 If oChild.SchemaClassName = "User" Then
-                    If oChild.Name.ToLower.ToString = strUserName.ToLower Then
+                    If oChild.Name.ToLower = strUserName.ToLower Then
                         If oChild.NativeObject.accountdisabled Then UserEnabled = False
                         oChild.Dispose()
                         Exit For
@@ -1088,8 +1085,7 @@ Module Module1
         'True for on, false for off'
         Dim bCurrentState As Boolean = False
         Try
-            Dim fwPolicy2
-            fwPolicy2 = CreateObject("HNetCfg.FwPolicy2")
+            Dim fwPolicy2 = CreateObject("HNetCfg.FwPolicy2")
 
             ' Profile values 1, 2 and 4 are the domain, private and public firewall profiles.
             Dim ProfileDomain As Boolean = fwPolicy2.FirewallEnabled(1)
@@ -1127,13 +1123,11 @@ Module Module1
             'Look up UAC settings'
             Dim RegSubKey As RegistryKey = Registry.LocalMachine.OpenSubKey(RegPath)
             If RegSubKey Is Nothing Then Return Nothing
-            If RegSubKey IsNot Nothing Then
-                ConsentPromptValue = CStr(RegSubKey.GetValue(ConsentPrompt, Nothing))
-                SecNotifyValue = CStr(RegSubKey.GetValue(SecNotify, Nothing))
-                BaseRegValue = CStr(RegSubKey.GetValue(BaseReg, Nothing))
-                RegSubKey.Close()
-                RegSubKey.Dispose()
-            End If
+            ConsentPromptValue = CStr(RegSubKey.GetValue(ConsentPrompt, Nothing))
+            SecNotifyValue = CStr(RegSubKey.GetValue(SecNotify, Nothing))
+            BaseRegValue = CStr(RegSubKey.GetValue(BaseReg, Nothing))
+            RegSubKey.Close()
+            RegSubKey.Dispose()
             strBuildCheck = ConsentPromptValue & SecNotifyValue & BaseRegValue
         Catch ex As Exception
             Return Nothing

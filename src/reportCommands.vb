@@ -26,10 +26,9 @@ Public Class reportCommands
 
         Dim reportLine As String = Nothing
         If col1Type = 0 Then
-            reportLine = "       <TR>" & vbCrLf & "  <TD bgcolor=#000000 width=500 class=" & cssClass.ToString & " height=10>&emsp;" & col1Text.ToString & "</TD>" & vbCrLf & "</TR>" & vbCrLf
+            reportLine = "       <TR>" & vbCrLf & "  <TD bgcolor=#000000 width=500 class=" & cssClass & " height=10>&emsp;" & col1Text.ToString & "</TD>" & vbCrLf & "</TR>" & vbCrLf
         ElseIf col1Type = 1 Then
-            reportLine = "<TR>" & vbCrLf & "    <TD>" & vbCrLf & "        <table BORDER=0 CELLSPACING=0 CELLPADDING=0>" & vbCrLf & "            <td bgcolor=" & armedColor & " width=500 class=" & cssClass.ToString & ">" & col1Text.ToString & "</td>" & vbCrLf & "        </table>" & vbCrLf & "    </TD>" & vbCrLf & "</TR>" & vbCrLf
-            Return reportLine
+            reportLine = "<TR>" & vbCrLf & "    <TD>" & vbCrLf & "        <table BORDER=0 CELLSPACING=0 CELLPADDING=0>" & vbCrLf & "            <td bgcolor=" & armedColor & " width=500 class=" & cssClass & ">" & col1Text.ToString & "</td>" & vbCrLf & "        </table>" & vbCrLf & "    </TD>" & vbCrLf & "</TR>" & vbCrLf
         End If
 
         Return reportLine
